@@ -80,6 +80,8 @@ Public Partial Class FrontierPodiumControl
     Public Shadows Event Click As EventHandler
 
     Public Sub New()
+        InitializeComponent()
+
         ' Let our OnPaint draw the tinted body; children draw themselves afterwards.
         SetStyle(ControlStyles.AllPaintingInWmPaint Or
                  ControlStyles.OptimizedDoubleBuffer Or
