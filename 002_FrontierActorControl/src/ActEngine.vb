@@ -601,7 +601,7 @@ Public NotInheritable Class ActEngine
 
     ''' <summary>
     ''' Pending actions run first in FIFO order. Idle resumes only if enabled and the character is
-    ''' not hidden.
+    ''' not hidden. When nothing follows, the finished action no longer counts as busy.
     ''' </summary>
     Private Sub ContinueAfterActionFinished()
         ' Prefer queued actions.
@@ -614,6 +614,8 @@ Public NotInheritable Class ActEngine
         ' Otherwise, resume idle unless we're hidden.
         If AutoIdleEnabled AndAlso Not _isHidden Then
             PlayIdle()
+        Else
+            _autoActionId = -1
         End If
     End Sub
 

@@ -480,6 +480,8 @@ Public Class FrontierActorControl : Inherits UserControl
 
   Private Sub Engine_ActionFinished(actionId As Integer)
     RaiseEvent ActionFinished(actionId)
+    ' A finished hide action leaves the actor hidden, so its last pose is painted over now.
+    Me.Invalidate()
   End Sub
 
   ' ============================================
