@@ -111,11 +111,11 @@ Public Class ActBuilder
   ' ---------------- Parts ----------------
 
   Public Shared Function Act(id As Integer, ParamArray steps As UShort()()) As KeyValuePair(Of Integer, Byte())
-    Dim words As New List(Of UShort) From {0US, CUShort(steps.Length)}
+    Dim words As New List(Of Integer) From {0, steps.Length}
     For Each s In steps
-      words.AddRange(s)
+      words.AddRange(s.Select(Function(v) CInt(v)))
     Next
-    Return New KeyValuePair(Of Integer, Byte())(id, words.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+    Return New KeyValuePair(Of Integer, Byte())(id, WordBytes(words))
   End Function
 
   Public Shared Function Pose(id As Integer, holdMs As Integer) As UShort()
@@ -199,7 +199,7 @@ Public Class ActBuilder
       3, 0, 0}
     words(10) = words.Take(10).Aggregate(Function(a, v) a Xor v)
     words(14) = words.Count - 11
-    Return words.SelectMany(Function(v) BitConverter.GetBytes(CUShort(v And &HFFFF))).ToArray()
+    Return WordBytes(words)
   End Function
 
   ''' <summary> A layered pose: each child is {id, left, top, right, bottom} in stage twips. </summary>
@@ -208,7 +208,12 @@ Public Class ActBuilder
     For Each c In children
       words.AddRange(c)
     Next
-    Return words.SelectMany(Function(v) BitConverter.GetBytes(CUShort(v And &HFFFF))).ToArray()
+    Return WordBytes(words)
+  End Function
+
+  ''' <summary> Each value as a little-endian word; negative values wrap. </summary>
+  Private Shared Function WordBytes(values As IEnumerable(Of Integer)) As Byte()
+    Return values.SelectMany(Function(v) BitConverter.GetBytes(CUShort(v And &HFFFF))).ToArray()
   End Function
 
   Public Shared Function Wav(rate As Integer, channels As Short, bits As Short, dataBytes As Integer) As Byte()

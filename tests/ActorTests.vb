@@ -5,8 +5,8 @@ Public Class ActorTests
 
   Private ReadOnly _log As New List(Of String)
 
-  Private Function NewActor(Optional b As ActBuilder = Nothing) As FrontierActorControl.FrontierActorControl
-    Dim a As New FrontierActorControl.FrontierActorControl With {.SourceFile = ActFile(If(b, ActBuilder.Sample())), .Location = New Point(20, 20)}
+  Private Function NewActor() As FrontierActorControl.FrontierActorControl
+    Dim a As New FrontierActorControl.FrontierActorControl With {.SourceFile = ActFile(ActBuilder.Sample()), .Location = New Point(20, 20)}
     AddHandler a.ActorLoaded, Sub() _log.Add("Loaded")
     AddHandler a.ActorLoadFailed, Sub(m) _log.Add("Failed: " & m)
     AddHandler a.ActionStarted, Sub(id) _log.Add("S" & id)
@@ -106,14 +106,12 @@ Public Class ActorTests
     Using f = ShowForm(a)
       Dim expected = {&HFF0000, &HFF00, &HFF, &HFFFF00, &HFF00FF}
       For pose = 0 To 4
-        Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
-          a.Engine.DrawPoseInto(g, pose, New Rectangle(0, 0, 40, 40))
+        Using bmp = DrawnPose(a.Engine, pose)
           Assert.Equal(expected(pose), Rgb(bmp.GetPixel(20, 20)))
         End Using
       Next
       ' The layered pose puts pose 0 on the left half of the stage and pose 2 on the right.
-      Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
-        a.Engine.DrawPoseInto(g, 5, New Rectangle(0, 0, 40, 40))
+      Using bmp = DrawnPose(a.Engine, 5)
         Assert.Equal({&HFF0000, &HFF}, {Rgb(bmp.GetPixel(5, 20)), Rgb(bmp.GetPixel(35, 20))})
       End Using
 

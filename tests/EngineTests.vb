@@ -113,9 +113,7 @@ Public Class EngineTests
     Dim e = Loaded(b)
     e.TransparencyColor = Color.Magenta
     Dim centre = Function(pose As Integer)
-                   Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
-                     g.Clear(Color.Navy)
-                     e.DrawPoseInto(g, pose, New Rectangle(0, 0, 40, 40))
+                   Using bmp = DrawnPose(e, pose)
                      Return Rgb(bmp.GetPixel(20, 20))
                    End Using
                  End Function

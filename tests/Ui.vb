@@ -48,6 +48,16 @@ Public Module Ui
     Return bmp
   End Function
 
+  ''' <summary> The engine's pose drawn over navy into a 40x40 bitmap. </summary>
+  Public Function DrawnPose(e As ActEngine, pose As Integer) As Bitmap
+    Dim bmp As New Bitmap(40, 40)
+    Using g = Graphics.FromImage(bmp)
+      g.Clear(Color.Navy)
+      e.DrawPoseInto(g, pose, New Rectangle(0, 0, 40, 40))
+    End Using
+    Return bmp
+  End Function
+
   Public Function Rgb(c As Color) As Integer
     Return c.ToArgb() And &HFFFFFF
   End Function
