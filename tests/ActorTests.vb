@@ -252,4 +252,19 @@ Public Class ActorTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub ACharacterWithoutAnIdleActionStaysUpAndPlaysItsActions()
+    Dim b = ActBuilder.Sample()
+    b.Actions.RemoveAt(0)
+    Dim a = NewActor()
+    a.SourceFile = ActFile(b)
+    Using f = ShowForm(a)
+      ' The empty idle action finishes once and is not begun again.
+      Assert.Equal({"S1", "F1", "Loaded"}, _log)
+      a.PlayAction(10)
+      Assert.True(PumpUntil(Function() Seen("F10") = 1))
+      Assert.Equal({"S1", "F1", "Loaded", "S10", "F10", "S1", "F1"}, _log)
+    End Using
+  End Sub
+
 End Class

@@ -521,16 +521,12 @@ Public NotInheritable Class ActEngine
         PrimeFirstPoseAndInterval()
 
         ' An unknown or unreadable action yields an empty list; finishing at once lets pending
-        ' actions still run.
+        ' actions still run. An empty idle action finishes once and is not begun again.
         If _autoQueue Is Nothing OrElse _autoQueue.Count = 0 Then
             RaiseEvent ActionFinished(actionId)
 
             If Not isIdle Then
                 ContinueAfterActionFinished()
-            Else
-                If AutoIdleEnabled AndAlso Not _isHidden Then
-                    PlayIdle()
-                End If
             End If
         Else
             If _autoTimer IsNot Nothing Then
