@@ -109,7 +109,7 @@ Public Class EngineTests
   <Fact>
   Public Sub TheColourKeyMatchesWithinItsTolerance()
     Dim b As New ActBuilder()
-    b.Images.AddRange({ActBuilder.Bmp(Color.FromArgb(250, 5, 252)), ActBuilder.Wmf(Color.Magenta)})
+    b.Images.AddRange({ActBuilder.Bmp(Color.FromArgb(250, 5, 252)), ActBuilder.Wmf(Color.Magenta), ActBuilder.Dib(Color.Magenta, False)})
     Dim e = Loaded(b)
     e.TransparencyColor = Color.Magenta
     Dim centre = Function(pose As Integer)
@@ -122,6 +122,7 @@ Public Class EngineTests
     e.TransparencyTolerance = 5
     Assert.Equal(&H80, centre(0))
     Assert.Equal(&H80, centre(1))
+    Assert.Equal(&H80, centre(2))
   End Sub
 
 End Class

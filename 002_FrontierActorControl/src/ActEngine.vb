@@ -1637,7 +1637,11 @@ Public NotInheritable Class ActEngine
             Using ms As New MemoryStream(bmpLike, writable:=False)
                 Using img As Image = Image.FromStream(ms)
                     ' Materialize so the memory stream can be closed.
-                    Return New Bitmap(img)
+                    Dim bmp As New Bitmap(img)
+                    If Not _transparencyColor.IsEmpty Then
+                        ApplyColorKeyAlphaInPlace(bmp, _transparencyColor, _transparencyTolerance)
+                    End If
+                    Return bmp
                 End Using
             End Using
         Catch
