@@ -64,9 +64,10 @@ Public Class ActorTests
       _log.Clear()
       a.PlayAction(10)
       a.PlayAction(32)
+      a.PlayAction(10)
       Assert.Equal({"S10"}, _log)
-      Assert.True(PumpUntil(Function() Seen("S1") = 1))
-      Assert.Equal({"S10", "F10", "S32", "F32", "S1"}, _log)
+      Assert.True(PumpUntil(Function() Seen("S1") = 1, 6000))
+      Assert.Equal({"S10", "F10", "S32", "F32", "S10", "F10", "S1"}, _log)
 
       a.StopPlayback()
       _log.Clear()

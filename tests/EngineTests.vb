@@ -27,6 +27,14 @@ Public Class EngineTests
     Assert.Empty(e.GetActionEvents(10))
     Assert.Empty(e.GetPhraseVariants(2))
     Assert.Equal("", e.CharacterName)
+
+    ' With two parts a third offset comes before the name, and the actor stream moves by 4.
+    Dim one = ActBuilder.Sample().Build()
+    Dim two = one.Take(18).Concat(BitConverter.GetBytes(one.Length + 4)).Concat(one.Skip(18)).ToArray()
+    two(6) = 2
+    BitConverter.GetBytes(29).CopyTo(two, 10) : BitConverter.GetBytes(one.Length + 4).CopyTo(two, 14)
+    e.LoadFromBytes(two)
+    Assert.Equal("Sample", e.CharacterName)
     Assert.Throws(Of ArgumentNullException)(Sub() e.Load(""))
     Assert.Throws(Of FileNotFoundException)(Sub() e.Load(Path.GetTempFileName() & ".missing"))
   End Sub
@@ -93,10 +101,13 @@ Public Class EngineTests
     ' that runs past the end stops the text there.
     b.Phrases.Add(ActBuilder.Phrase(7, ActBuilder.Cat({1, 0, 0}, ActBuilder.Text("Hi"), {5, 4, 0, 65}, ActBuilder.Text(" there"), {1, 9, 0}),
                                     ActBuilder.Text("   ")))
+    ' A phrase that names itself is expanded ten levels deep, then stops.
+    b.Phrases.Add(ActBuilder.Phrase(8, ActBuilder.Cat(ActBuilder.Text("x"), ActBuilder.PhraseToken(8))))
     Dim e = Loaded(b)
     Assert.Equal({"Hi there"}, e.GetPhraseVariants(7))
     Assert.Equal({"Just a moment, please...", "Click me for a tip!"}, e.PickMePhrases)
     Assert.Equal(1, e.PickMePhraseId)
+    Assert.Equal({New String("x"c, 11)}, e.GetPhraseVariants(8))
 
     Dim plain As New ActBuilder()
     plain.Images.Add(ActBuilder.Bmp(Color.Red))

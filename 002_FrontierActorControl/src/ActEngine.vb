@@ -498,10 +498,6 @@ Public NotInheritable Class ActEngine
             _autoTimer.Stop()
         End If
 
-        If Not isIdle Then
-            _pendingActions.Clear()
-        End If
-
         _autoActionId = actionId
         _autoIsIdle = isIdle
 
@@ -830,6 +826,9 @@ Public NotInheritable Class ActEngine
     Private Const SND_NODEFAULT As UInteger = &H2UI      ' no default on failure
     Private Const SND_MEMORY As UInteger = &H4UI      ' sound is in memory image
 
+    ' The WAV image of the last sound, pinned while it may still play.
+    Private _soundPin As GCHandle
+
     ' Load an ACT container from disk.
     Public Sub Load(ByVal actPath As String)
         If String.IsNullOrEmpty(actPath) Then
@@ -887,7 +886,7 @@ Public NotInheritable Class ActEngine
         _containerVersionMinor = verMinor
 
         ' ACS name from header, ASCII not Unicode, used as character name.
-        _characterName = ReadNullTermAscii(_actorBytes, 18, 128)
+        _characterName = ReadNullTermAscii(_actorBytes, pos + 4 * (partCount + 1), 128)
 
         ' There are partCount + 1 dword offsets. Only the first two are used, and they bound the
         ' actor stream.
@@ -1315,10 +1314,16 @@ Public NotInheritable Class ActEngine
         ' SND_NODEFAULT makes an unplayable blob play nothing instead of the system default sound.
         Dim flags As UInteger = SND_MEMORY Or SND_NODEFAULT Or If(asyncPlay, SND_ASYNC, SND_SYNC)
 
+        ' An async sound plays from the WAV image after PlaySound returns, so the image stays pinned
+        ' until the next sound, which stops this one.
+        Dim pin As GCHandle = GCHandle.Alloc(blob, GCHandleType.Pinned)
         Try
             Return PlaySound(blob, IntPtr.Zero, flags)
         Catch
             Return False
+        Finally
+            If _soundPin.IsAllocated Then _soundPin.Free()
+            _soundPin = pin
         End Try
     End Function
 
@@ -2060,7 +2065,7 @@ Public NotInheritable Class ActEngine
                             Dim varPhraseId As Integer = BitConverter.ToUInt16(blob, dataPos)
                             ' A phrase token inserts the first def of the referenced phrase,
                             ' expanded in turn.
-                            Dim varText As String = TryGetPhraseStringDef(varPhraseId, 0, True)
+                            Dim varText As String = TryGetPhraseStringDef(varPhraseId, 0, True, depth + 1)
                             If varText Is Nothing Then varText = ""
                             sb.Append(varText)
                         End If
@@ -2243,7 +2248,8 @@ Public NotInheritable Class ActEngine
     ' Expand a def's tokens and return a string
     Private Function TryGetPhraseStringDef(phraseId As Integer,
                                        defIndex As Integer,
-                                       expandTokens As Boolean) As String
+                                       expandTokens As Boolean,
+                                       Optional depth As Integer = 0) As String
         If _phraseInfos Is Nothing OrElse _phrasePtrs Is Nothing OrElse _phrasesBytes Is Nothing Then Return ""
 
         Dim dir As DirInfo
@@ -2262,7 +2268,7 @@ Public NotInheritable Class ActEngine
         If raw Is Nothing OrElse raw.Length = 0 Then Return ""
 
         If expandTokens Then
-            Return ExpandSpTokensToString(raw, 0)
+            Return ExpandSpTokensToString(raw, depth)
         End If
 
         ' Raw ASCII definition

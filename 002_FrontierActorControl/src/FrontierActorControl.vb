@@ -433,6 +433,8 @@ Public Class FrontierActorControl : Inherits UserControl
       ' never touches _engine or starts playback.
       Using temp As New ActEngine
         temp.Load(path)
+        temp.TransparencyColor = _transparencyColor
+        temp.TransparencyTolerance = _transparencyTolerance
 
         Dim pose = temp.ImageShow
         ' A negative ImageShow is drawn as pose 0.
