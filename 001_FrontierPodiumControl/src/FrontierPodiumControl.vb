@@ -12,6 +12,7 @@ Public Partial Class FrontierPodiumControl
 
     ' ---------------- Embedded EXIT button control -----------------
     Private ReadOnly _exitButton As New FrontierBobExitButton()
+    Private _exitFont As Font
 
     ' ---------------- Layout knobs (scalable) -----------------
     <ComponentModel.Category("Layout")>
@@ -194,7 +195,11 @@ Public Partial Class FrontierPodiumControl
 
         ' Font scale for EXIT (relative to button height)
         Dim fontPt As Single = Math.Max(7.0F, Math.Min(16.0F, _exitButton.Height * 0.55F))
-        _exitButton.Font = New Font("Times New Roman", fontPt, FontStyle.Bold, GraphicsUnit.Point)
+        ' The font made by the previous pass is disposed once the button has the new one.
+        Dim oldFont As Font = _exitFont
+        _exitFont = New Font("Times New Roman", fontPt, FontStyle.Bold, GraphicsUnit.Point)
+        _exitButton.Font = _exitFont
+        If oldFont IsNot Nothing Then oldFont.Dispose()
 
         ' Ensure button also strokes cyan, but handled by its own style.
         Invalidate()
