@@ -656,46 +656,11 @@ Public NotInheritable Class ActEngine
     Private ReadOnly _pendingActions As New Queue(Of Integer)()
 
     ''' <summary>
-    ''' A minimal set built on a Dictionary. Add returns False for a duplicate and leaves the set
-    ''' unchanged.
-    ''' </summary>
-    Public NotInheritable Class HashSet2(Of T)
-        Private ReadOnly _d As Dictionary(Of T, Boolean)
-
-        Public Sub New()
-            _d = New Dictionary(Of T, Boolean)()
-        End Sub
-
-        Public Sub New(comparer As IEqualityComparer(Of T))
-            _d = New Dictionary(Of T, Boolean)(comparer)
-        End Sub
-
-        Public Function Add(item As T) As Boolean
-            If _d.ContainsKey(item) Then Return False
-            _d.Add(item, True)
-            Return True
-        End Function
-
-        Public Function Contains(item As T) As Boolean
-            Return _d.ContainsKey(item)
-        End Function
-
-        Public Function Remove(item As T) As Boolean
-            Return _d.Remove(item)
-        End Function
-
-        Public Sub Clear()
-            _d.Clear()
-        End Sub
-    End Class
-
-
-    ''' <summary>
     ''' These sets are shared by all instances and filled once in the shared constructor.
     ''' </summary>
-    Private Shared ReadOnly _showHideActions As New HashSet2(Of Integer)()
-    Private Shared ReadOnly _hideActions As New HashSet2(Of Integer)()
-    Private Shared ReadOnly _showActions As New HashSet2(Of Integer)()
+    Private Shared ReadOnly _showHideActions As New HashSet(Of Integer)()
+    Private Shared ReadOnly _hideActions As New HashSet(Of Integer)()
+    Private Shared ReadOnly _showActions As New HashSet(Of Integer)()
 
     ''' <summary>
     ''' Ids 3 and 31 hide the character when they finish. Ids 2 and 32 unhide at both start and
