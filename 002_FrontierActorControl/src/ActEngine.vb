@@ -374,7 +374,7 @@ Public NotInheritable Class ActEngine
             End If
         Next
 
-        Dim ratio As Double = CDbl(ok) / Math.Max(1, s.Length)
+        Dim ratio As Double = ok / Math.Max(1, s.Length)
 
         ' Require "mostly normal text"
         If ratio < 0.85 Then Return False
@@ -864,7 +864,7 @@ Public NotInheritable Class ActEngine
         Next
 
         ' Skip the agent name
-        pos += CInt(wAgentNameLen)
+        pos += wAgentNameLen
 
         Dim p0 As Integer = offs(0)       ' start of the actor stream
         Dim p1 As Integer = offs(1)       ' end of the actor stream
@@ -872,16 +872,14 @@ Public NotInheritable Class ActEngine
             Throw New InvalidDataException("ACT container offsets are invalid.")
         End If
 
-        Dim imgStart As Integer = p0
         ' Parse the actor stream header to get the attributes and character width/height (twips)
-        Dim posStream As Integer = imgStart
+        Dim posStream As Integer = p0
 
         ' Actor stream layout: a version word, one unread word, the image-show id, the default
         ' action id, twips width and height, pixel width and height, then 22 unread bytes before
         ' the part offsets.
-        Dim actorHdrVersion As UShort = ReadU16AbsSafe(posStream)
+        _actorHeaderVersion = ReadU16AbsSafe(posStream)
         posStream += 2
-        _actorHeaderVersion = actorHdrVersion
         posStream += 2
 
         Dim imageShowId As UShort = ReadU16AbsSafe(posStream)
@@ -909,7 +907,7 @@ Public NotInheritable Class ActEngine
         posStream += 8
         posStream += 6
 
-        Dim baseOffset As Integer = imgStart
+        Dim baseOffset As Integer = p0
 
         Dim offsImages As Integer = CInt(ReadU32AbsSafe(posStream))
         posStream += 4
@@ -1078,10 +1076,10 @@ Public NotInheritable Class ActEngine
             If pos + 6 > blob.Length Then
                 Exit For
             End If
-            Dim poseId As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
-            Dim holdMs As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
-            Dim pi As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
-            steps.Add(New UShort() {poseId, holdMs, pi})
+            Dim command As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
+            Dim argA As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
+            Dim argB As UShort = BitConverter.ToUInt16(blob, pos) : pos += 2
+            steps.Add(New UShort() {command, argA, argB})
         Next
 
         ' Run the steps (sequences of poses, with interleaved random jumps).
@@ -1209,12 +1207,12 @@ Public NotInheritable Class ActEngine
                         End Try
                     Else
                         ' The keyed bitmap belongs to _rasterCache and must not be disposed here.
-                        Dim key = RasterizeMetafileWithColorKey(poseId, mf, dest.Width, dest.Height)
+                        Dim keyed = RasterizeMetafileWithColorKey(poseId, mf, dest.Width, dest.Height)
 
-                        If key IsNot Nothing Then
+                        If keyed IsNot Nothing Then
                             Try
-                                ' Draw the same exact rect. The key bitmap has the final size.
-                                g.DrawImage(key, dest)
+                                ' Draw the same exact rect. The keyed bitmap has the final size.
+                                g.DrawImage(keyed, dest)
                             Catch
                             End Try
                         End If
@@ -1245,12 +1243,12 @@ Public NotInheritable Class ActEngine
             Dim dirtyBottom As Short = BitConverter.ToInt16(blob, p) : p += 2
 
             ' Scale into the destination rect
-            Dim cx As Integer = dest.Left + CInt((CDbl(dirtyLeft) / CDbl(outWidth)) * dest.Width)
+            Dim cx As Integer = dest.Left + CInt(dirtyLeft / outWidth * dest.Width)
             ' Twips map linearly into dest. For example, a 4800-twip stage drawn 320 px wide puts
             ' a left of 1200 at dest.Left + 80.
-            Dim cy As Integer = dest.Top + CInt((CDbl(dirtyTop) / CDbl(outHeight)) * dest.Height)
-            Dim cw As Integer = CInt((CDbl(CShort(dirtyRight - dirtyLeft)) / CDbl(outWidth)) * dest.Width)
-            Dim ch As Integer = CInt((CDbl(CShort(dirtyBottom - dirtyTop)) / CDbl(outHeight)) * dest.Height)
+            Dim cy As Integer = dest.Top + CInt(dirtyTop / outHeight * dest.Height)
+            Dim cw As Integer = CInt((dirtyRight - dirtyLeft) / outWidth * dest.Width)
+            Dim ch As Integer = CInt((dirtyBottom - dirtyTop) / outHeight * dest.Height)
 
             ' Empty or inverted child rectangles are skipped.
             If cw <= 0 OrElse ch <= 0 Then Continue For
@@ -1634,12 +1632,12 @@ Public NotInheritable Class ActEngine
 
         If size = 12 Then
             ' Core header: planes=WORD @8, bpp=WORD @10
-            planes = CInt(BitConverter.ToUInt16(dib, 8))
-            bpp = CInt(BitConverter.ToUInt16(dib, 10))
+            planes = BitConverter.ToUInt16(dib, 8)
+            bpp = BitConverter.ToUInt16(dib, 10)
         Else
             ' Info/V2/V3/V4/V5: planes=WORD @12, bpp=WORD @14, clrUsed @32 (maybe)
-            planes = CInt(BitConverter.ToUInt16(dib, 12))
-            bpp = CInt(BitConverter.ToUInt16(dib, 14))
+            planes = BitConverter.ToUInt16(dib, 12)
+            bpp = BitConverter.ToUInt16(dib, 14)
             ' clrUsed is read only when the blob reaches 36 bytes; otherwise the full palette size
             ' is assumed.
             If dib.Length >= 36 Then clrUsed = BitConverter.ToInt32(dib, 32)
@@ -2003,7 +2001,6 @@ Public NotInheritable Class ActEngine
                     Exit While
                 End If
 
-                Dim id As Integer = tok
                 Dim len As Integer = BitConverter.ToUInt16(blob, i + 1)
 
                 ' Stepping one byte keeps the loop advancing; the length bytes are then read as
@@ -2024,7 +2021,7 @@ Public NotInheritable Class ActEngine
                 Dim dataPos As Integer = i + 3
                 Dim dataLen As Integer = len - 3
 
-                Select Case id
+                Select Case tok
                     Case SPT_PHRASE, SPT_PHRASE_PC, SPT_PHRASE_USER
                         If dataLen >= 2 Then
                             Dim varPhraseId As Integer = BitConverter.ToUInt16(blob, dataPos)
@@ -2038,8 +2035,7 @@ Public NotInheritable Class ActEngine
                     Case SPT_ESCAPE
                         If dataLen >= 1 Then
                             ' An escape emits its first payload byte as one character.
-                            Dim ch As Char = ChrW(blob(dataPos))
-                            sb.Append(ch)
+                            sb.Append(ChrW(blob(dataPos)))
                         End If
 
                     Case Else
