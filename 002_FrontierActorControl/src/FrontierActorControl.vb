@@ -124,9 +124,9 @@ Public Class FrontierActorControl : Inherits UserControl
         Me.Invalidate()
         Me.Update()
 
-        Dim v = TryCast(Me.GetService(GetType(IComponentChangeService)), IComponentChangeService)
-        If v IsNot Nothing Then
-          v.OnComponentChanged(Me, TypeDescriptor.GetProperties(Me)("SourceFile"), Nothing, value)
+        Dim changeService = TryCast(Me.GetService(GetType(IComponentChangeService)), IComponentChangeService)
+        If changeService IsNot Nothing Then
+          changeService.OnComponentChanged(Me, TypeDescriptor.GetProperties(Me)("SourceFile"), Nothing, value)
         End If
 
         ' Design-time property clicks can still end up invalidating only this control
@@ -398,19 +398,18 @@ Public Class FrontierActorControl : Inherits UserControl
   Private Sub EnsureDesignPreview()
     If Not IsInDesigner() Then Exit Sub
 
-    Dim src = _sourceFile
-    If String.IsNullOrEmpty(src) Then
+    If String.IsNullOrEmpty(_sourceFile) Then
       CleanupDesignPreview()
       Exit Sub
     End If
 
-    Dim path As String = ResolvePath(src)
+    Dim path As String = ResolvePath(_sourceFile)
     If Not System.IO.File.Exists(path) Then
       CleanupDesignPreview()
       Exit Sub
     End If
 
-    ' > Include the file stamp and dimensions in the cache key so we regenerate when the
+    ' Include the file stamp and dimensions in the cache key so we regenerate when the
     ' file or the control size changes.
     Dim fi As New IO.FileInfo(path)
     ' The key has the form path|length|ticks|WxH, for example "C:\x\a.act|2048|123456|192x144".
