@@ -2,7 +2,7 @@ Imports System.Drawing.Drawing2D
 
 ''' <summary>
 ''' Frontier podium with a dark base and bottom-right EXIT button.
-''' Pattern: owns a FrontierBobExitButton; forwards ExitText as a property.
+''' Owns a FrontierBobExitButton and forwards ExitText as a property.
 ''' Raises ExitClicked when the EXIT button is pressed.
 ''' </summary>
 <ComponentModel.DesignerCategory("Code")>
