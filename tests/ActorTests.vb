@@ -20,7 +20,7 @@ Public Class ActorTests
   End Function
 
   <Fact>
-  Public Sub A1_LoadsTheCharacterAndReportsFailures()
+  Public Sub LoadsTheCharacterAndReportsFailures()
     Dim a = NewActor()
     Using f = ShowForm(a)
       Assert.Equal(1, Seen("Loaded"))
@@ -52,7 +52,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A2_IdleLoopsAndActionsPlayNowOrQueue()
+  Public Sub IdleLoopsAndActionsPlayNowOrQueue()
     Dim a = NewActor()
     Dim poses As New List(Of Integer)
     AddHandler a.PoseChanged, Sub(id) poses.Add(id)
@@ -79,7 +79,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A3_HideLeavesOnlyTheParentAndShowBringsTheActorBack()
+  Public Sub HideLeavesOnlyTheParentAndShowBringsTheActorBack()
     Dim a = NewActor()
     Using f = ShowForm(a)
       a.HideActor()
@@ -101,7 +101,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A4_DrawsEachPoseKindAndKeysOutTheTransparencyColor()
+  Public Sub DrawsEachPoseKindAndKeysOutTheTransparencyColor()
     Dim a = NewActor()
     a.AutoIdleEnabled = False
     Using f = ShowForm(a)
@@ -129,7 +129,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A5_SoundsReachPlaySound()
+  Public Sub SoundsReachPlaySound()
     Dim a = NewActor()
     Using f = ShowForm(a)
       Assert.Equal(ActEngine.ActEvent.Kind.Sound, a.Engine.GetActionEvents(10)(0).Type)
@@ -139,7 +139,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A6_DraggingMovesTheControlOrTheForm()
+  Public Sub DraggingMovesTheControlOrTheForm()
     Dim a = NewActor()
     Dim invoke = Sub(name As String)
                    GetType(Control).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
@@ -172,7 +172,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A7_PropertySheetShowsHidesAndReusesTheAboutWindow()
+  Public Sub PropertySheetShowsHidesAndReusesTheAboutWindow()
     Dim a = NewActor()
     Using f = ShowForm(a)
       a.PropertySheet.Visible = True
@@ -198,7 +198,7 @@ Public Class ActorTests
   End Sub
 
   <Fact>
-  Public Sub A8_InADesignerTheImageShowPoseIsPreviewedWithoutPlayback()
+  Public Sub InADesignerTheImageShowPoseIsPreviewedWithoutPlayback()
     Dim a As New FrontierActorControl.FrontierActorControl With {.Location = New Point(20, 20)}
     a.Site = New DesignSite(a)
     a.SourceFile = ActFile(ActBuilder.Sample())

@@ -15,7 +15,7 @@ Public Class EngineTests
   End Function
 
   <Fact>
-  Public Sub A9_LoadsActionsAndPhrasesThenClears()
+  Public Sub LoadsActionsAndPhrasesThenClears()
     Dim e As New ActEngine()
     e.Load(ActFile(ActBuilder.Sample()))
     Assert.Equal({1, 10, 31, 32}, e.GetActions())

@@ -1,7 +1,7 @@
 Public Class PodiumTests
 
   <Fact>
-  Public Sub P1_PodiumDrawsAndLaysOutTheExitButton()
+  Public Sub PodiumDrawsAndLaysOutTheExitButton()
     Dim p As New FrontierPodiumControl.FrontierPodiumControl()
     Using f = ShowForm(p)
       Dim b = p.ExitButton
@@ -29,7 +29,7 @@ Public Class PodiumTests
   End Sub
 
   <Fact>
-  Public Sub P2_ExitRaisesExitClickedThenClickUnlessDisabled()
+  Public Sub ExitRaisesExitClickedThenClickUnlessDisabled()
     Dim p As New FrontierPodiumControl.FrontierPodiumControl()
     Dim log As New List(Of String)
     AddHandler p.ExitClicked, Sub(s, e) log.Add("ExitClicked")
@@ -49,7 +49,7 @@ Public Class PodiumTests
   End Sub
 
   <Fact>
-  Public Sub P3_ExitButtonDrawsItsOwnStyle()
+  Public Sub ExitButtonDrawsItsOwnStyle()
     Dim p As New FrontierPodiumControl.FrontierPodiumControl()
     Using f = ShowForm(p)
       Dim b = p.ExitButton
